@@ -1,0 +1,3 @@
+Public Class ControlForm
+
+End Class
