@@ -28,8 +28,8 @@ Module Common_Functions
     Public Function LicenseLevel(ByRef PopupStatus As Boolean) As FENDEVEXLicense
 
         Dim StatusString As String
-        Dim pCdkey As New CDkey
-        Dim pCryptoX As New CryptoX
+        Dim pCdkey As CDkey
+        Dim pCryptoX As CryptoX
         Dim DateString As Date
         Dim DecisionKeyString As String
         Dim DBOrganizationName As String
@@ -47,6 +47,8 @@ Module Common_Functions
         Dim strLine As String
 
         On Error GoTo L3
+        pCdkey = New CDkey
+        pCryptoX = New CryptoX
 
         Dim RegistrationDate As Date
 
@@ -111,7 +113,7 @@ Module Common_Functions
             pCdkey.Modulus = CLng(943)
             Cstatus = pCdkey.Status(DBOrganizationName, DecisionKeyString, DateString, "<EVALUATION_KEY_SEED>")
             If Cstatus = CDkey.CDStatus.CDOkay Then
-                lLic = FENDEVEXLicense.FENDEVEXAdvancedLicense
+                lLic = FENDEVEXLicense.FENDEVEXPro
                 GoTo CheckSuccess
             ElseIf Cstatus = CDkey.CDStatus.CDExpired Then
                 lLic = FENDEVEXLicense.FENDEVEXViewer
@@ -128,7 +130,7 @@ Module Common_Functions
             ' CDExpired from any of them ends the check as expired.
             Cstatus = pCdkey.Status(DBOrganizationName, DBSerialNumber, #12/31/2020#, "<STANDARD_KEY_SEED>")
             If Cstatus = CDkey.CDStatus.CDOkay Then
-                lLic = FENDEVEXLicense.FENDEVEXStandard
+                lLic = FENDEVEXLicense.FENDEVEXBasic
             ElseIf Cstatus = CDkey.CDStatus.CDExpired Then
                 lLic = FENDEVEXLicense.FENDEVEXViewer
                 GoTo ExpiredLicense
@@ -137,7 +139,7 @@ Module Common_Functions
                 pCdkey.Modulus = CLng(686)
                 Cstatus = pCdkey.Status(DBOrganizationName, DBSerialNumber, #12/31/2020#, "<UPGRADE_KEY_SEED>")
                 If Cstatus = CDkey.CDStatus.CDOkay Then
-                    lLic = FENDEVEXLicense.FENDEVEXUpgrade
+                    lLic = FENDEVEXLicense.FENDEVEXAdvanced
                 ElseIf Cstatus = CDkey.CDStatus.CDExpired Then
                     lLic = FENDEVEXLicense.FENDEVEXViewer
                     GoTo ExpiredLicense
@@ -146,7 +148,7 @@ Module Common_Functions
                     pCdkey.Modulus = CLng(485)
                     Cstatus = pCdkey.Status(DBOrganizationName, DBSerialNumber, #12/31/2020#, "<ADVANCED_KEY_SEED>")
                     If Cstatus = CDkey.CDStatus.CDOkay Then
-                        lLic = FENDEVEXLicense.FENDEVEXAdvancedLicense
+                        lLic = FENDEVEXLicense.FENDEVEXPro
                     ElseIf Cstatus = CDkey.CDStatus.CDExpired Then
                         lLic = FENDEVEXLicense.FENDEVEXViewer
                         GoTo ExpiredLicense
@@ -236,21 +238,21 @@ CheckBadRegistration:
                     pCdkey.Modulus = CLng(164)
                     Cstatus = pCdkey.Status(DBOrganizationName, DBSerialNumber, #12/31/2020#, "<STANDARD_KEY_SEED>")
                     If Cstatus = CDkey.CDStatus.CDOkay Then
-                        lLic = FENDEVEXLicense.FENDEVEXStandard
+                        lLic = FENDEVEXLicense.FENDEVEXBasic
                         GoTo CheckSuccess
                     End If
 
                     pCdkey.Modulus = CLng(686)
                     Cstatus = pCdkey.Status(DBOrganizationName, DBSerialNumber, #12/31/2020#, "<UPGRADE_KEY_SEED>")
                     If Cstatus = CDkey.CDStatus.CDOkay Then
-                        lLic = FENDEVEXLicense.FENDEVEXUpgrade
+                        lLic = FENDEVEXLicense.FENDEVEXAdvanced
                         GoTo CheckSuccess
                     End If
 
                     pCdkey.Modulus = CLng(485)
                     Cstatus = pCdkey.Status(DBOrganizationName, DBSerialNumber, #12/31/2020#, "<ADVANCED_KEY_SEED>")
                     If Cstatus = CDkey.CDStatus.CDOkay Then
-                        lLic = FENDEVEXLicense.FENDEVEXAdvancedLicense
+                        lLic = FENDEVEXLicense.FENDEVEXPro
                         GoTo CheckSuccess
                     End If
 
@@ -267,7 +269,7 @@ CheckBadRegistration:
                     ' decision key is read.
                     Cstatus = pCdkey.Status(DBOrganizationName, DBSerialNumber, DateString, "<EVALUATION_KEY_SEED>")
                     If Cstatus = CDkey.CDStatus.CDOkay Then
-                        lLic = FENDEVEXLicense.FENDEVEXAdvancedLicense
+                        lLic = FENDEVEXLicense.FENDEVEXPro
                         GoTo CheckSuccess
                     ElseIf Cstatus = CDkey.CDStatus.CDExpired Then
                         lLic = FENDEVEXLicense.FENDEVEXViewer

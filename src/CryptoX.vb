@@ -276,7 +276,7 @@ Crypto_Error:
         Next i
         'Do the conversion
         For i = 1 To lTextLen Step 2
-            sResult = sResult & Chr$(CInt("&H" & Mid$(sText, i, 2)))
+            sResult = sResult & Chr(CInt("&H" & Mid$(sText, i, 2)))
         Next i
         ConvertStringFromHex = sResult
     End Function

@@ -73,7 +73,7 @@ Imports ESRI.ArcGIS.esriSystem
             If TypeOf hook Is IMxApplication Then
                 Dim blnOK As Boolean = False
 
-                If Common_Functions.LicenseLevel(blnOK) < esriLicenseLevel.esriLicenseLevelAdvanced Then
+                If Common_Functions.LicenseLevel(blnOK) < FENDEVEXLicense.FENDEVEXAdvanced Then
                     m_enabled = False
                 Else
                     m_enabled = True
@@ -88,7 +88,7 @@ Imports ESRI.ArcGIS.esriSystem
         Get
             Dim blnOK As Boolean = False
 
-            If Common_Functions.LicenseLevel(blnOK) < esriLicenseLevel.esriLicenseLevelAdvanced Then
+            If Common_Functions.LicenseLevel(blnOK) < FENDEVEXLicense.FENDEVEXAdvanced Then
                 Return False
             Else
                 Return True

@@ -1,0 +1,40 @@
+''' <summary>
+''' Answers the modal windows a test raises: before the call that blocks, Answer queues one action
+''' per window, taken in order as each window opens; each action gets the window and closes it.
+''' </summary>
+Public Module Dialogs
+    Private ReadOnly Pending As New Queue(Of Action(Of Form))
+    Private ReadOnly Seen As New HashSet(Of Form)
+    Private WithEvents Poll As Timer
+    ''' <summary>The captions of the windows answered so far.</summary>
+    Public ReadOnly Captions As New List(Of String)
+
+    Public Sub Answer(ByVal ParamArray actions As Action(Of Form)())
+        For Each a As Action(Of Form) In actions
+            Pending.Enqueue(a)
+        Next
+        Captions.Clear()
+        If Poll Is Nothing Then Poll = New Timer With {.Interval = 50}
+        Poll.Start()
+    End Sub
+
+    ''' <summary>Clicks the window's button whose text, without "&amp;", is the one given.</summary>
+    Public Function Click(ByVal buttonText As String) As Action(Of Form)
+        Return Sub(f) AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = buttonText).PerformClick()
+    End Function
+
+    Public Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+    Private Sub Poll_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Poll.Tick
+        Dim top As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso Not Seen.Contains(f))
+        If top Is Nothing OrElse Pending.Count = 0 Then
+            If Pending.Count = 0 Then Poll.Stop()
+            Return
+        End If
+        Seen.Add(top)
+        Captions.Add(top.Text)
+        Pending.Dequeue()(top)
+    End Sub
+End Module
