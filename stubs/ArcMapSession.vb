@@ -470,7 +470,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
             If settings.ContainsKey("definitionset") Then layer.DefinitionSelectionSet = New SelectionSet(display, ParseOIDs(settings, "definitionset"))
             Dim classes As String = Nothing
             settings.TryGetValue("classes", classes)
-            layer.Renderer = ReadRenderer(settings("renderer").Split(" "c).Where(Function(s) s <> "").ToList(), table, classes)
+            layer.Renderer = ReadRenderer(settings("renderer").Split(" "c).Where(Function(s) s <> "").ToList(), display, classes)
             Return layer
         End Function
 

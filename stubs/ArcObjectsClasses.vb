@@ -334,6 +334,11 @@ Namespace ESRI.ArcGIS.Geometry
             Dim d2 As Double = (bx - ax) * (dy - ay) - (by - ay) * (dx - ax)
             Dim d3 As Double = (dx - cx) * (ay - cy) - (dy - cy) * (ax - cx)
             Dim d4 As Double = (dx - cx) * (by - cy) - (dy - cy) * (bx - cx)
+            If d1 = 0 AndAlso d2 = 0 Then
+                ' Collinear: they cross only where their spans overlap.
+                Return Math.Max(Math.Min(ax, bx), Math.Min(cx, dx)) <= Math.Min(Math.Max(ax, bx), Math.Max(cx, dx)) AndAlso
+                       Math.Max(Math.Min(ay, by), Math.Min(cy, dy)) <= Math.Min(Math.Max(ay, by), Math.Max(cy, dy))
+            End If
             Return d1 * d2 <= 0 AndAlso d3 * d4 <= 0
         End Function
     End Class
