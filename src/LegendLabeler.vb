@@ -22,6 +22,7 @@ Imports ESRI.ArcGIS.esriSystem
 #Region "COM Registration Function(s)"
     <ComRegisterFunction(), ComVisibleAttribute(False)> Public Shared Sub RegisterFunction(ByVal registerType As Type)
         ArcGISCategoryRegistration(registerType)
+        CreateToolOptionsKey()
     End Sub
     <ComUnregisterFunction(), ComVisibleAttribute(False)> Public Shared Sub UnregisterFunction(ByVal registerType As Type)
         ArcGISCategoryUnregistration(registerType)
@@ -38,6 +39,23 @@ Imports ESRI.ArcGIS.esriSystem
     End Sub
 
 #End Region
+
+    ''' <summary>
+    ''' Creates the per-user tool options key that the dialog reads and writes, when it is missing,
+    ''' holding the dialog's initial option states.
+    ''' </summary>
+    Private Shared Sub CreateToolOptionsKey()
+        Dim regKey As Microsoft.Win32.RegistryKey
+        regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\SelriNex\LegendSymbolLabeler", False)
+        If Not regKey Is Nothing Then Exit Sub
+        regKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\SelriNex\LegendSymbolLabeler")
+        regKey.SetValue("Show Auto Refresh Message", "FALSE")
+        regKey.SetValue("Show Skipped Items Message", "FALSE")
+        regKey.SetValue("Wrap Labels", "TRUE")
+        regKey.SetValue("Wrap Length", "50")
+        regKey.SetValue("Show Introduction Tab", "TRUE")
+        regKey.Close()
+    End Sub
 #End Region
 
 #Region "COM GUIDs"

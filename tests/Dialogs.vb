@@ -6,14 +6,16 @@ Public Module Dialogs
     Private ReadOnly Pending As New Queue(Of Action(Of Form))
     Private ReadOnly Seen As New HashSet(Of Form)
     Private WithEvents Poll As Timer
-    ''' <summary>The captions of the windows answered so far.</summary>
+    ''' <summary>The captions of the windows answered so far, and the texts of the message boxes among them.</summary>
     Public ReadOnly Captions As New List(Of String)
+    Public ReadOnly Messages As New List(Of String)
 
     Public Sub Answer(ByVal ParamArray actions As Action(Of Form)())
         For Each a As Action(Of Form) In actions
             Pending.Enqueue(a)
         Next
         Captions.Clear()
+        Messages.Clear()
         If Poll Is Nothing Then Poll = New Timer With {.Interval = 50}
         Poll.Start()
     End Sub
@@ -21,6 +23,14 @@ Public Module Dialogs
     ''' <summary>Clicks the window's button whose text, without "&amp;", is the one given.</summary>
     Public Function Click(ByVal buttonText As String) As Action(Of Form)
         Return Sub(f) AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = buttonText).PerformClick()
+    End Function
+
+    ''' <summary>Types the text into the window's first text box, then clicks OK.</summary>
+    Public Function Type(ByVal text As String) As Action(Of Form)
+        Return Sub(f)
+                   AllControls(f).OfType(Of TextBox)().First().Text = text
+                   Click("OK")(f)
+               End Sub
     End Function
 
     Public Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
@@ -35,6 +45,10 @@ Public Module Dialogs
         End If
         Seen.Add(top)
         Captions.Add(top.Text)
-        Pending.Dequeue()(top)
+        Dim text As Reflection.FieldInfo = top.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If text IsNot Nothing Then Messages.Add(CStr(text.GetValue(top)))
+        ' Run outside the tick, so that a window the action opens is answered by a later tick.
+        Dim act As Action(Of Form) = Pending.Dequeue()
+        top.BeginInvoke(New MethodInvoker(Sub() act(top)))
     End Sub
 End Module

@@ -5,8 +5,8 @@ Imports ESRI.ArcGIS.Carto
 Public Class Session
     Public ReadOnly App As New MxApplication
 
-    Public Sub New()
-        App.OpenDocument(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "test.map"))
+    Public Sub New(Optional ByVal document As String = "test.map")
+        App.OpenDocument(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", document))
     End Sub
 
     Public ReadOnly Property Doc() As MxDocument

@@ -7,4 +7,4 @@ dotnet build example/Example.vbproj -nologo -v q
 dotnet build tests/DrasaRa.Tests.vbproj -nologo -v q
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 export HOME="$(mktemp -d)" MONO_IOMAP=all
-xvfb-run -a mono "$runner" tests/bin/Debug/net48/DrasaRa.Tests.dll
+timeout 1500 xvfb-run -a mono "$runner" tests/bin/Debug/net48/DrasaRa.Tests.dll
