@@ -69,10 +69,11 @@ Public Class DialogTests
         command.OnCreate(S.App)
         Dialogs.Answer(Click("OK"))
         command.OnClick()
+        Dim first As String = Dialogs.Captions.Single()
         S.Doc.CurrentContentsView.SelectedItem = S.Layer("DotDensity")
         Dialogs.Answer(Click("OK"))
         command.OnClick()
-        Assert.Equal({"Unsupported Legend Type"}, Dialogs.Captions)
+        Assert.Equal({"Select Feature Layer", "Unsupported Legend Type"}, {first, Dialogs.Captions.Single()})
     End Sub
 
     <Fact>
@@ -196,8 +197,8 @@ Public Class DialogTests
     <Fact>
     Public Sub ApplyWarnsOfSkippedSymbolsAndNoAutoRefreshWhenAsked()
         Run("Definition", Sub(d)
-                              d.ChkAutoRefreshWarning.Checked = True
-                              d.ChkDisplaySkippedWarning.Checked = True
+                              d.ChkAutoRefreshWarning.CheckState = CheckState.Checked
+                              d.ChkDisplaySkippedWarning.CheckState = CheckState.Checked
                               d.TxtExpression.Text = "[ACRES].Sum"
                               d.CmdOK.PerformClick()
                           End Sub, Click("OK"), Click("OK"))
@@ -235,5 +236,115 @@ Public Class DialogTests
                       End Sub)
         Assert.Equal({"AGR", "COM", "IND", "RES"}, S.Layer("Unique").LegendLabels())
         Assert.Equal("[USE].Count", SavedValue(S.Layer("Unique"), "SelriNexLegendLabelExpression"))
+    End Sub
+
+    <Fact>
+    Public Sub ExpressionIsSavedToAndLoadedFromATextFile()
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".txt")
+        Dim loaded As String = Nothing
+        Run("Simple", Sub(d)
+                          d.TxtExpression.Text = "[ACRES].Sum acres"
+                          d.CmdSaveExpression.PerformClick()
+                          d.TxtExpression.Text = ""
+                          d.CmdLoadExpression.PerformClick()
+                          loaded = d.TxtExpression.Text
+                          d.CmdCancel.PerformClick()
+                      End Sub, ChooseFile(path), Click("OK"), ChooseFile(path))
+        Assert.Equal("Expression has been saved to: " & path, Dialogs.Messages.Single())
+        Assert.Equal("[ACRES].Sum acres", loaded.TrimEnd())
+    End Sub
+
+    <Fact>
+    Public Sub QuickPicksAreSavedPickedExportedAndDeleted()
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".txt")
+        Dim picked As String = Nothing, afterDelete As Integer
+        Run("Simple", Sub(d)
+                          d.TxtExpression.Text = "[ACRES].Sum"
+                          d.CmdSaveQuickPick.PerformClick()
+                          d.TxtExpression.Text = "other"
+                          d.CmbQuickPicks.SelectedItem = "Acres"
+                          picked = d.TxtExpression.Text
+                          d.SSTab1.SelectedTab = d.TabPageToolOptions
+                          d.cmdExportQuickPicks.PerformClick()
+                          d.SSTab1.SelectedTab = d.TabPageExpression
+                          d.CmdDeleteQuickPick.PerformClick()
+                          afterDelete = d.CmbQuickPicks.Items.Count
+                          d.CmdCancel.PerformClick()
+                      End Sub, Type("Acres"), Click("Yes"), ChooseFile(path), Click("OK"), Click("Yes"))
+        Assert.Equal({"Save Quick Pick", "Overwrite Expression?", "Delete Quick Pick?"}, Dialogs.Captions.Where(Function(c) c.Contains("Quick Pick") OrElse c.Contains("Overwrite")))
+        Assert.Equal("[ACRES].Sum", picked)
+        Assert.StartsWith("Acres:", IO.File.ReadAllText(path))
+        Assert.Contains("[ACRES].Sum", IO.File.ReadAllText(path))
+        Assert.Equal(0, afterDelete)
+        Assert.Null(Registry.CurrentUser.OpenSubKey(OptionsKey & "\QuickPicks").GetValue("Acres"))
+    End Sub
+
+    <Fact>
+    Public Sub ToolOptionsAreKeptForTheUserAndReadBack()
+        Dim tabs As Integer, refreshWarning, skippedWarning, wrap As CheckState, length As String = Nothing
+        Run("Simple", Sub(d)
+                          tabs = d.SSTab1.TabPages.Count
+                          d.SSTab1.SelectedTab = d.TabPageToolOptions
+                          d.chkShowIntroduction.CheckState = CheckState.Unchecked
+                          d.ChkAutoRefreshWarning.CheckState = CheckState.Checked
+                          d.ChkDisplaySkippedWarning.CheckState = CheckState.Checked
+                          d.chkWrapLabels.CheckState = CheckState.Unchecked
+                          d.txtWrapLength.Text = "30"
+                          d.CmdCancel.PerformClick()
+                      End Sub)
+        Run("Simple", Sub(d)
+                          tabs -= d.SSTab1.TabPages.Count
+                          refreshWarning = d.ChkAutoRefreshWarning.CheckState
+                          skippedWarning = d.ChkDisplaySkippedWarning.CheckState
+                          wrap = d.chkWrapLabels.CheckState
+                          length = d.txtWrapLength.Text
+                          d.CmdCancel.PerformClick()
+                      End Sub)
+        Assert.Equal(1, tabs)
+        Assert.Equal({CheckState.Checked, CheckState.Checked, CheckState.Unchecked}, {refreshWarning, skippedWarning, wrap})
+        Assert.Equal("30", length)
+    End Sub
+
+    <Fact>
+    Public Sub ClearingTheLayersSettingsRemovesThem()
+        SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum")
+        Run("Simple", Sub(d)
+                          d.SSTab1.SelectedTab = d.TabPageToolOptions
+                          d.cmdClearLayer.PerformClick()
+                          d.CmdCancel.PerformClick()
+                      End Sub, Click("Yes"))
+        Assert.Equal("Remove Label Expression Properties?", Dialogs.Captions(1))
+        Assert.Empty(S.Layer("Simple").Extensions)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteCommandAsksThenRemovesTheSavedProperties()
+        Dim command As New DeleteLegendLabelerProperties
+        command.OnCreate(S.App)
+        SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum")
+        S.Doc.CurrentContentsView.SelectedItem = S.Layer("Simple")
+        Dialogs.Answer(Click("No"))
+        command.OnClick()
+        Assert.Single(S.Layer("Simple").Extensions)
+        Dialogs.Answer(Click("Yes"))
+        command.OnClick()
+        Assert.Equal({"Remove Legend Label Properties?"}, Dialogs.Captions)
+        Assert.Empty(S.Layer("Simple").Extensions)
+        S.Doc.CurrentContentsView.SelectedItem = Nothing
+        Dialogs.Answer(Click("OK"))
+        command.OnClick()
+        Assert.Equal({"Select Feature Layer"}, Dialogs.Captions)
+    End Sub
+
+    <Fact>
+    Public Sub StormDataFormatFormAndControlOpenWithTheirFields()
+        Using form As New ControlForm
+            form.Show()
+            Assert.NotEmpty(AllControls(form))
+        End Using
+        Using control As New ControlGrp
+            Assert.NotNull(control.BackgroundImage)
+            Assert.NotEmpty(AllControls(control))
+        End Using
     End Sub
 End Class

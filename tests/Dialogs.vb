@@ -33,6 +33,14 @@ Public Module Dialogs
                End Sub
     End Function
 
+    ''' <summary>Enters the path as the file name of a file dialog, then clicks Save or Open.</summary>
+    Public Function ChooseFile(ByVal path As String) As Action(Of Form)
+        Return Sub(f)
+                   AllControls(f).OfType(Of ComboBox)().Last(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+                   AllControls(f).OfType(Of Button)().First(Function(b) b.Text = "Save" OrElse b.Text = "Open").PerformClick()
+               End Sub
+    End Function
+
     Public Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
     End Function
@@ -49,6 +57,14 @@ Public Module Dialogs
         If text IsNot Nothing Then Messages.Add(CStr(text.GetValue(top)))
         ' Run outside the tick, so that a window the action opens is answered by a later tick.
         Dim act As Action(Of Form) = Pending.Dequeue()
-        top.BeginInvoke(New MethodInvoker(Sub() act(top)))
+        top.BeginInvoke(New MethodInvoker(Sub()
+                                              Try
+                                                  act(top)
+                                              Catch ex As Exception
+                                                  ' A failed action closes its window, so that the test ends and reports it.
+                                                  Captions.Add("FAILED: " & ex.Message)
+                                                  top.Close()
+                                              End Try
+                                          End Sub))
     End Sub
 End Module
