@@ -120,15 +120,34 @@ Namespace ESRI.ArcGIS.Carto
         End Function
     End Class
 
+    ''' <summary>A view: its display transformation, and how often it was asked to redraw.</summary>
+    Public MustInherit Class ActiveView
+        Implements IActiveView
+        Public Display As DisplayTransformation
+        Public Refreshes As Integer
+        Public ReadOnly Property ScreenDisplay() As IScreenDisplay Implements IActiveView.ScreenDisplay
+            Get
+                Return Display
+            End Get
+        End Property
+        Public ReadOnly Property Extent() As IEnvelope Implements IActiveView.Extent
+            Get
+                Return CType(Display.Bounds.Clone(), IEnvelope)
+            End Get
+        End Property
+        Public Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope) Implements IActiveView.PartialRefresh
+            Refreshes += 1
+        End Sub
+    End Class
+
     Public Class Map
-        Implements IMap, IActiveView
+        Inherits ActiveView
+        Implements IMap
         Public Property Name() As String = "Layers" Implements IMap.Name
         Public ReadOnly LayerList As New List(Of ILayer)
         Public Property SpatialReference() As ISpatialReference Implements IMap.SpatialReference
-        Public Display As DisplayTransformation
         ''' <summary>The map series index layer, or Nothing.</summary>
         Public IndexLayer As FeatureLayer
-        Public Refreshes As Integer
 
         Public ReadOnly Property LayerCount() As Integer Implements IMap.LayerCount
             Get
@@ -153,19 +172,6 @@ Namespace ESRI.ArcGIS.Carto
                 Return ground / ((Display.Device.right - Display.Device.left) / PageLayout.PixelsPerInch)
             End Get
         End Property
-        Public ReadOnly Property ScreenDisplay() As IScreenDisplay Implements IActiveView.ScreenDisplay
-            Get
-                Return Display
-            End Get
-        End Property
-        Public ReadOnly Property Extent() As IEnvelope Implements IActiveView.Extent
-            Get
-                Return CType(Display.Bounds.Clone(), IEnvelope)
-            End Get
-        End Property
-        Public Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope) Implements IActiveView.PartialRefresh
-            Refreshes += 1
-        End Sub
     End Class
 
     Public Class Maps
@@ -227,11 +233,10 @@ Namespace ESRI.ArcGIS.Carto
 
     ''' <summary>The page (in inches) and its elements.</summary>
     Public Class PageLayout
-        Implements IPageLayout, IGraphicsContainer, IActiveView
+        Inherits ActiveView
+        Implements IPageLayout, IGraphicsContainer
         Public Const PixelsPerInch As Double = 96
         Public ReadOnly Elements As New List(Of IElement)
-        Public ReadOnly Display As DisplayTransformation
-        Public Refreshes As Integer
         Private m_next As Integer
 
         Public Sub New(ByVal width As Double, ByVal height As Double)
@@ -248,19 +253,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Function FindFrame(ByVal frameObject As Object) As Object Implements IGraphicsContainer.FindFrame
             Return Elements.OfType(Of MapFrame)().FirstOrDefault(Function(f) f.Map Is frameObject)
         End Function
-        Public ReadOnly Property ScreenDisplay() As IScreenDisplay Implements IActiveView.ScreenDisplay
-            Get
-                Return Display
-            End Get
-        End Property
-        Public ReadOnly Property Extent() As IEnvelope Implements IActiveView.Extent
-            Get
-                Return CType(Display.Bounds.Clone(), IEnvelope)
-            End Get
-        End Property
-        Public Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope) Implements IActiveView.PartialRefresh
-            Refreshes += 1
-        End Sub
     End Class
 End Namespace
 

@@ -153,32 +153,31 @@ Namespace ESRI.ArcGIS.esriSystem
 End Namespace
 
 Namespace ESRI.ArcGIS.Geometry
+    ''' <summary>What every geometry has: its spatial reference, which Project sets (there is one coordinate system here).</summary>
+    Public MustInherit Class Geometry
+        Implements IGeometry
+        Public Property SpatialReference() As ISpatialReference Implements IGeometry.SpatialReference
+        Public MustOverride ReadOnly Property Envelope() As IEnvelope Implements IGeometry.Envelope
+        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
+            SpatialReference = newReferenceSystem
+        End Sub
+    End Class
+
     Public Class Point
+        Inherits Geometry
         Implements IPoint
-        Private m_sr As ISpatialReference
         Public Property X() As Double Implements IPoint.X
         Public Property Y() As Double Implements IPoint.Y
-        Public Property SpatialReference() As ISpatialReference Implements IGeometry.SpatialReference
-            Get
-                Return m_sr
-            End Get
-            Set(ByVal value As ISpatialReference)
-                m_sr = value
-            End Set
-        End Property
-        Public ReadOnly Property Envelope() As IEnvelope Implements IGeometry.Envelope
+        Public Overrides ReadOnly Property Envelope() As IEnvelope
             Get
                 Return New Envelope(X, Y, X, Y)
             End Get
         End Property
-        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
-            m_sr = newReferenceSystem
-        End Sub
     End Class
 
     Public Class Envelope
+        Inherits Geometry
         Implements IEnvelope, ESRI.ArcGIS.esriSystem.IClone
-        Private m_sr As ISpatialReference
         Public XMin, YMin, XMax, YMax As Double
         Public Sub New()
         End Sub
@@ -199,24 +198,13 @@ Namespace ESRI.ArcGIS.Geometry
                 Return New Point With {.X = XMax, .Y = YMax}
             End Get
         End Property
-        Public Property SpatialReference() As ISpatialReference Implements IGeometry.SpatialReference
-            Get
-                Return m_sr
-            End Get
-            Set(ByVal value As ISpatialReference)
-                m_sr = value
-            End Set
-        End Property
-        Public ReadOnly Property Envelope() As IEnvelope Implements IGeometry.Envelope
+        Public Overrides ReadOnly Property Envelope() As IEnvelope
             Get
                 Return CType(Clone(), IEnvelope)
             End Get
         End Property
-        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
-            m_sr = newReferenceSystem
-        End Sub
         Public Function Clone() As ESRI.ArcGIS.esriSystem.IClone Implements ESRI.ArcGIS.esriSystem.IClone.Clone
-            Return New Envelope(XMin, YMin, XMax, YMax) With {.SpatialReference = m_sr}
+            Return New Envelope(XMin, YMin, XMax, YMax) With {.SpatialReference = SpatialReference}
         End Function
         Friend Function Corners() As Double(,)
             Return New Double(,) {{XMin, YMin}, {XMin, YMax}, {XMax, YMax}, {XMax, YMin}}
@@ -225,8 +213,8 @@ Namespace ESRI.ArcGIS.Geometry
 
     ''' <summary>A single ring, held as its vertices.</summary>
     Public Class Polygon
+        Inherits Geometry
         Implements IPolygon, ISegmentCollection, ITransform2D, IArea
-        Private m_sr As ISpatialReference
         Friend Ring As New List(Of Double())
 
         Public Sub SetRectangle(ByVal envelope As IEnvelope) Implements ISegmentCollection.SetRectangle
@@ -236,7 +224,7 @@ Namespace ESRI.ArcGIS.Geometry
             For i As Integer = 0 To 3
                 Ring.Add(New Double() {c(i, 0), c(i, 1)})
             Next
-            m_sr = e.SpatialReference
+            SpatialReference = e.SpatialReference
         End Sub
         Public Sub Move(ByVal dx As Double, ByVal dy As Double) Implements ITransform2D.Move
             For Each p As Double() In Ring
@@ -269,24 +257,13 @@ Namespace ESRI.ArcGIS.Geometry
                 Return New Point With {.X = cx / (3 * a), .Y = cy / (3 * a)}
             End Get
         End Property
-        Public Property SpatialReference() As ISpatialReference Implements IGeometry.SpatialReference
-            Get
-                Return m_sr
-            End Get
-            Set(ByVal value As ISpatialReference)
-                m_sr = value
-            End Set
-        End Property
-        Public ReadOnly Property Envelope() As IEnvelope Implements IGeometry.Envelope
+        Public Overrides ReadOnly Property Envelope() As IEnvelope
             Get
                 Dim e As New Envelope(Ring.Min(Function(p) p(0)), Ring.Min(Function(p) p(1)), Ring.Max(Function(p) p(0)), Ring.Max(Function(p) p(1)))
-                e.SpatialReference = m_sr
+                e.SpatialReference = SpatialReference
                 Return e
             End Get
         End Property
-        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
-            m_sr = newReferenceSystem
-        End Sub
 
         ''' <summary>Whether an x,y lies inside the ring (even-odd rule).</summary>
         Friend Function ContainsPoint(ByVal x As Double, ByVal y As Double) As Boolean

@@ -23,21 +23,13 @@ Public Class DialogTests
         command.OnClick()
     End Sub
 
-    Private Sub SaveOnLayer(ByVal layerName As String, ByVal ParamArray nameValues As Object())
-        Dim props As New PropertySet
-        For i As Integer = 0 To nameValues.Length - 1 Step 2
-            props.SetProperty(CStr(nameValues(i)), nameValues(i + 1))
-        Next
-        S.Layer(layerName).AddExtension(props)
-    End Sub
-
     Private Shared Function SavedValue(ByVal layer As FeatureLayer, ByVal name As String) As Object
         Return layer.Extensions.OfType(Of IPropertySet)().Last().GetProperty(name)
     End Function
 
     <Fact>
     Public Sub OpensWithTheFieldsAndTheLayersSavedExpressionAndOptions()
-        SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum", "SelriNexLegendLabelRecordsetOption", "SELECTIONSET",
+        S.SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum", "SelriNexLegendLabelRecordsetOption", "SELECTIONSET",
                     "SelriNexLegendLabelExtentOption", "1", "SelriNexLegendLabelWrapLabelOption", False, "SelriNexLegendLabelUpdateAllOtherValues", False)
         Dim fields As String() = Nothing, expression As String = Nothing, selection As Boolean, extent As Integer, wrap As CheckState, others As CheckState
         Run("Simple", Sub(d)
@@ -227,7 +219,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub ResetPutsBackTheLabelsAndTheExpressionTheDialogOpenedWith()
-        SaveOnLayer("Unique", "SelriNexLegendLabelExpression", "[USE].Count")
+        S.SaveOnLayer("Unique", "SelriNexLegendLabelExpression", "[USE].Count")
         Run("Unique", Sub(d)
                           d.TxtExpression.Text = "[ACRES].Sum"
                           d.CmdApply.PerformClick()
@@ -307,7 +299,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub ClearingTheLayersSettingsRemovesThem()
-        SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum")
+        S.SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum")
         Run("Simple", Sub(d)
                           d.SSTab1.SelectedTab = d.TabPageToolOptions
                           d.cmdClearLayer.PerformClick()
@@ -321,7 +313,7 @@ Public Class DialogTests
     Public Sub DeleteCommandAsksThenRemovesTheSavedProperties()
         Dim command As New DeleteLegendLabelerProperties
         command.OnCreate(S.App)
-        SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum")
+        S.SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum")
         S.Doc.CurrentContentsView.SelectedItem = S.Layer("Simple")
         Dialogs.Answer(Click("No"))
         command.OnClick()

@@ -15,14 +15,6 @@ Public Class LabelerTests
         Return S.Layer(layerName).LegendLabels()
     End Function
 
-    Private Sub SaveOptions(ByVal layerName As String, ByVal ParamArray nameValues As Object())
-        Dim props As New PropertySet
-        For i As Integer = 0 To nameValues.Length - 1 Step 2
-            props.SetProperty(CStr(nameValues(i)), nameValues(i + 1))
-        Next
-        S.Layer(layerName).AddExtension(props)
-    End Sub
-
     <Fact>
     Public Sub SimpleLegendGetsEveryStatisticAndLabel()
         Assert.Equal({"All parcels: SINGLE|31.50|ind"}, Label("Simple", "$$LABEL: [DESCRIPT].First.UCase.Left(6)|[ACRES].Sum.Format(0.00)|[USE].Last.LCase"))
@@ -74,7 +66,7 @@ Public Class LabelerTests
     Public Sub GeometryCountsIntersectingOrContainedFeatures()
         Dim area As New Envelope(0, 0, 15, 15)
         Assert.Equal({"4"}, Label("Simple", "[OBJECTID].Count", geometry:=area))
-        SaveOptions("Simple", "SelriNexLegendLabelExtentOption", 1)
+        S.SaveOnLayer("Simple", "SelriNexLegendLabelExtentOption", 1)
         Assert.Equal({"1"}, Label("Simple", "[OBJECTID].Count", geometry:=area))
     End Sub
 
@@ -112,7 +104,7 @@ Public Class LabelerTests
         Dim labeler As New FENDEVEXLegendSymbolLabeler
         Dim layer As ILayer = S.Layer("Unique")
         Assert.Equal("", labeler.LabelExpression(layer))
-        SaveOptions("Unique", "SelriNexLegendLabelExpression", "[ACRES].Sum", "SelriNexLegendLabelConsiderExtent", True,
+        S.SaveOnLayer("Unique", "SelriNexLegendLabelExpression", "[ACRES].Sum", "SelriNexLegendLabelConsiderExtent", True,
                     "SelriNexLegendLabelDoNotAutoRefresh", False, "SelriNexLegendLabelExtentOption", 2)
         Assert.Equal("[ACRES].Sum", labeler.LabelExpression(layer))
         Assert.True(labeler.IsAutoRefreshedLegend(layer))

@@ -15,6 +15,15 @@ Public Class Session
         End Get
     End Property
 
+    ''' <summary>Adds a property set with these names and values to the layer, as the labeler saves its options.</summary>
+    Public Sub SaveOnLayer(ByVal layerName As String, ByVal ParamArray nameValues As Object())
+        Dim props As New ESRI.ArcGIS.esriSystem.PropertySet
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            props.SetProperty(CStr(nameValues(i)), nameValues(i + 1))
+        Next
+        Layer(layerName).AddExtension(props)
+    End Sub
+
     Public Function Layer(ByVal name As String) As FeatureLayer
         Return Doc.FocusMap.LayerList.Cast(Of FeatureLayer)().First(Function(l) l.Name = name)
     End Function
