@@ -134,9 +134,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Case esriFieldType.esriFieldTypeSingle : Return Single.Parse(text, inv)
                 Case esriFieldType.esriFieldTypeDouble : Return Double.Parse(text, inv)
                 Case esriFieldType.esriFieldTypeDate : Return Date.Parse(text, inv)
-                Case esriFieldType.esriFieldTypeGeometry
-                    Dim c As Double() = text.Split(" "c).Where(Function(s) s <> "").Select(Function(s) Double.Parse(s, inv)).ToArray()
-                    Return New Envelope(c(0), c(1), c(2), c(3))
+                Case esriFieldType.esriFieldTypeGeometry : Return Envelope.Parse(text)
                 Case Else : Return text
             End Select
         End Function
@@ -212,11 +210,9 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Class JoinedTable
         Inherits Table
         Implements IRelQueryTable
-        Private ReadOnly m_source As Table
 
         Public Sub New(ByVal source As Table, ByVal joined As Table, ByVal sourceKey As String, ByVal joinedKey As String)
             MyBase.New(source.Name)
-            m_source = source
             For Each t As Table In {source, joined}
                 For Each f As Field In t.FieldList.List
                     AddField(t.Name & "." & f.Name, t.Name & "." & f.Name, f.Type)

@@ -415,9 +415,9 @@ Namespace ESRI.ArcGIS.ArcMapUI
                 ElseIf layers.Count = 0 Then
                     Select Case key
                         Case "map" : map.Name = value
-                        Case "page" : frameOnPage = ParseEnvelope(value)
-                        Case "extent" : extent = ParseEnvelope(value)
-                        Case "legend" : legendOnPage = ParseEnvelope(value)
+                        Case "page" : frameOnPage = Envelope.Parse(value)
+                        Case "extent" : extent = Envelope.Parse(value)
+                        Case "legend" : legendOnPage = Envelope.Parse(value)
                         Case "rotation" : rotation = Double.Parse(value, Globalization.CultureInfo.InvariantCulture)
                         Case "units" : units = CType([Enum].Parse(GetType(esriUnits), "esri" & value, True), esriUnits)
                         Case "index" : map.IndexLayer = New FeatureLayer With {.Name = "Index", .FeatureClass = Table.FromCsv(IO.Path.Combine(folder, value))}
@@ -441,11 +441,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
             m_contents.ContextItem = Nothing
             Dirty = False
         End Sub
-
-        Private Shared Function ParseEnvelope(ByVal text As String) As Envelope
-            Dim c As Double() = text.Split(" "c).Where(Function(s) s <> "").Select(Function(s) Double.Parse(s, Globalization.CultureInfo.InvariantCulture)).ToArray()
-            Return New Envelope(c(0), c(1), c(2), c(3))
-        End Function
 
         Private Shared Function ReadLayer(ByVal settings As Dictionary(Of String, String), ByVal folder As String) As FeatureLayer
             Dim table As Table = Table.FromCsv(IO.Path.Combine(folder, settings("data")))

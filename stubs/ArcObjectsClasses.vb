@@ -184,6 +184,11 @@ Namespace ESRI.ArcGIS.Geometry
         Public Sub New(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double)
             PutCoords(x1, y1, x2, y2)
         End Sub
+        ''' <summary>Reads "xmin ymin xmax ymax", as the stand-in's documents and CSV files write an envelope.</summary>
+        Public Shared Function Parse(ByVal text As String) As Envelope
+            Dim c As Double() = text.Split(" "c).Where(Function(s) s <> "").Select(Function(s) Double.Parse(s, Globalization.CultureInfo.InvariantCulture)).ToArray()
+            Return New Envelope(c(0), c(1), c(2), c(3))
+        End Function
         Public Sub PutCoords(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double)
             XMin = Math.Min(x1, x2) : XMax = Math.Max(x1, x2)
             YMin = Math.Min(y1, y2) : YMax = Math.Max(y1, y2)
