@@ -256,7 +256,7 @@ Partial Class ControlGrp
         '
         'Label2
         '
-        Me.Label2.Location = New System.Drawing.Point(8, 52)
+        Me.Label2.Location = New System.Drawing.Point(8, 80)
         Me.Label2.Name = "Label2"
         Me.Label2.Size = New System.Drawing.Size(56, 16)
         Me.Label2.TabIndex = 49
@@ -265,7 +265,7 @@ Partial Class ControlGrp
         '
         'Label3
         '
-        Me.Label3.Location = New System.Drawing.Point(8, 80)
+        Me.Label3.Location = New System.Drawing.Point(8, 112)
         Me.Label3.Name = "Label3"
         Me.Label3.Size = New System.Drawing.Size(64, 16)
         Me.Label3.TabIndex = 56

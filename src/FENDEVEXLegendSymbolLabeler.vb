@@ -347,14 +347,15 @@ Failure:
         ' VerifyExpression must run first, because it parses the expression and sets the join flag
         ' and delimiters used below. On failure this returns False with pMsg already set.
         If VerifyExpression(pLayer, pExpression) = False Then Exit Function
-        ' Cleared on every call so a geometry from an earlier call is not reused.
+        ' Cleared on every call so a geometry or skipped flag from an earlier call is not reused.
         m_pSpatialQueryGeometry = Nothing
+        pSkipped = False
         If Not SpatialQueryGeometry Is Nothing Then m_pSpatialQueryGeometry = SpatialQueryGeometry
         Dim pgLayer As IGeoFeatureLayer = pLayer
 
         Dim pRend As IFeatureRenderer = pgLayer.Renderer
 
-        ' Saved layer options override ApplySelectionSet, the extent option and
+        ' Saved layer options override ApplySelectionSet, the extent option, the wrap width and
         ' UpdateAllOtherValues set by the caller.
         GetLayerSavedToolOptions(pLayer)
 
@@ -1953,9 +1954,9 @@ LeaveFunction:
                 pStats.Add(False, "Skipped")
             End If
 
-            ' Class values are unique once the grouping check has passed, so this key cannot
-            ' repeat.
-            pFieldValues.Add(pStats, pValue)
+            ' Keyed by class index: Collection keys ignore case, and values such as "a" and "A"
+            ' are two classes.
+            pFieldValues.Add(pStats, CStr(i))
         Next
 
         pLabels = New Collection
@@ -1971,7 +1972,7 @@ LeaveFunction:
             End If
             '
             '
-            pStats = pFieldValues.Item(pValue)
+            pStats = pFieldValues.Item(CStr(i))
             ' A skipped class gets its value as label (for the default class, the
             ' "$$ALLOTHERVALUES" key) and sets SkippedLegendItems.
             If pStats.Item("Skipped") Then
@@ -2500,6 +2501,7 @@ Abort:
                         Else
                             pWrapLength = 0
                         End If
+                        m_pWrapIfLongerThan = pWrapLength
                     End If
 
                     If ExistsInProperties(pPropSet, "SelriNexLegendLabelUpdateAllOtherValues", True) Then pUpdateAllOtherValues = pPropSet.GetProperty("SelriNexLegendLabelUpdateAllOtherValues")
@@ -2728,7 +2730,7 @@ Abort:
     End Function
     ''' <summary>
     ''' Returns one collection per field, keyed by statistic name: First, Last, Count, Maximum,
-    ''' Average, Minimum, StdDev and Sum. Returns Nothing for an empty set.
+    ''' Average, Minimum, StdDev, Variance and Sum. Returns Nothing for an empty set.
     ''' </summary>
     Private Function GenerateFieldStatistics(ByRef pSet As ArrayList, ByRef pFieldSummaryList As Collection, ByVal pTable As ITable) As Collection
 
@@ -2811,12 +2813,14 @@ Abort:
                     pValueSummary.Add(pSum.Mean, "Average")
                     pValueSummary.Add(pSum.Minimum, "Minimum")
                     pValueSummary.Add(pSum.StandardDeviation, "StdDev")
+                    pValueSummary.Add(pSum.StandardDeviation ^ 2, "Variance")
                     pValueSummary.Add(pSum.Sum, "Sum")
                 Case Else
                     pValueSummary.Add(0, "Maximum")
                     pValueSummary.Add(0, "Average")
                     pValueSummary.Add(0, "Minimum")
                     pValueSummary.Add(0, "StdDev")
+                    pValueSummary.Add(0, "Variance")
                     pValueSummary.Add(0, "Sum")
             End Select
             ' Count is the number of rows in the set and is the same for every field.

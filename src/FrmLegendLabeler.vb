@@ -187,8 +187,9 @@ psError:
             TxtExpression.SelectedText = "$$VALUE"
         Else  'Insert a field
             ' The list text is the field name looked up in the display table. $$LABEL and $$VALUE
-            ' are handled above and are never looked up.
+            ' are handled above and are never looked up. With no field selected nothing is added.
             nFieldNumber = pTable.FindField(sFieldValue)
+            If nFieldNumber = -1 Then Exit Sub
             pField = pFields.Field(nFieldNumber)
             sFieldType = pField.Type
 
@@ -564,8 +565,11 @@ psError:
         ' File number 1 is hard-coded. The whole file, including any trailing line break written
         ' by CmdSaveExpression, becomes the expression.
         FileOpen(1, sFile, OpenMode.Input)
-        sExpression = InputString(1, LOF(1))
-        FileClose(1)
+        Try
+            sExpression = InputString(1, LOF(1))
+        Finally
+            FileClose(1)
+        End Try
         TxtExpression.Text = sExpression
 
     End Sub
@@ -804,7 +808,8 @@ psFunctionError:
         CmdSaveQuickPick.Enabled = False
         CmdVerifyExpression.Enabled = False
         CmdReset.Enabled = False
-        ' TxtExpression is still empty at this point, so Apply and OK start disabled.
+        ' The TextChanged call at the end of Load sets these buttons again from the expression
+        ' that OnClick or the layer's saved settings put in TxtExpression.
         If Len(TxtExpression.Text) > 0 Then
             CmdApply.Enabled = True
             CmdOK.Enabled = True
@@ -832,6 +837,7 @@ psFunctionError:
         End If
 
         m_bInitializing = False
+        TxtExpression_TextChanged(TxtExpression, New System.EventArgs())
 
     End Sub
     Private Sub FrmLegendLabeler_FormClosed(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
@@ -910,6 +916,7 @@ psFunctionError:
         ' The choice is read from txtCurrentValue, which is cleared above. It stays empty unless
         ' FrmList fills it.
         SelectSummaryType = pFrmList.txtCurrentValue.Text
+        pFrmList.Dispose()
     End Function
 
     Private Sub GetToolOptions()
@@ -1104,6 +1111,7 @@ psError:
             pFields = pTable.Fields
 
             nFieldNumber = pTable.FindField(sFieldValue)
+            If nFieldNumber = -1 Then Exit Sub
             pField = pFields.Field(nFieldNumber)
 
             sMessage = sMessage & "FIELD INFORMATION" & vbCrLf & vbCrLf
@@ -1146,12 +1154,12 @@ psError:
                 bIsPropertySet = True
                 pProps = pUnk
                 bExists = ExistsInProperties(pProps, "SelriNexLegendLabelExpression")
-                Exit For
+                If bExists Then Exit For
             End If
         Next I
 
-        ' Removal happens only when that first property set holds the expression key. Otherwise
-        ' the new set is added alongside the existing extensions.
+        ' The first property set that holds the expression key is replaced. Without one, the new
+        ' set is added alongside the existing extensions.
         If bExists Then
             pLyrEx.RemoveExtension(I)
         End If

@@ -242,6 +242,7 @@ Imports ESRI.ArcGIS.esriSystem
             oLegendLabelerDialog.TxtExpression.Text = strExpression
 
             oLegendLabelerDialog.ShowDialog()
+            oLegendLabelerDialog.Dispose()
         Catch ex As Exception
             FENDEVEXExceptionHandler.HandledExceptionManager.ShowDialog("An error has occured while attempting to open the Legend Symbol Labeler" & vbNewLine, "", "", ex, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, FENDEVEXExceptionHandler.HandledExceptionManager.UserErrorDefaultButton.Default)
             Return

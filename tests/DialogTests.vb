@@ -31,10 +31,11 @@ Public Class DialogTests
     Public Sub OpensWithTheFieldsAndTheLayersSavedExpressionAndOptions()
         S.SaveOnLayer("Simple", "SelriNexLegendLabelExpression", "[ACRES].Sum", "SelriNexLegendLabelRecordsetOption", "SELECTIONSET",
                     "SelriNexLegendLabelExtentOption", "1", "SelriNexLegendLabelWrapLabelOption", False, "SelriNexLegendLabelUpdateAllOtherValues", False)
-        Dim fields As String() = Nothing, expression As String = Nothing, selection As Boolean, extent As Integer, wrap As CheckState, others As CheckState
+        Dim fields As String() = Nothing, expression As String = Nothing, selection, buttons As Boolean, extent As Integer, wrap As CheckState, others As CheckState
         Run("Simple", Sub(d)
                           fields = d.LstLabelFields.Items.Cast(Of String)().ToArray()
                           expression = d.TxtExpression.Text
+                          buttons = {d.CmdApply, d.CmdOK, d.CmdVerifyExpression, d.CmdSaveExpression, d.CmdSaveQuickPick}.All(Function(b) b.Enabled)
                           selection = d.OptApplySelection.Enabled AndAlso d.OptApplySelection.Checked
                           extent = d.cmbExtentOption.SelectedIndex
                           wrap = d.chkWrapLabels.CheckState
@@ -43,6 +44,7 @@ Public Class DialogTests
                       End Sub)
         Assert.Equal({"$$LABEL", "$$VALUE", "OBJECTID", "USE", "DESCRIPT", "ACRES", "OWNER_ID", "BUILT"}, fields)
         Assert.Equal("[ACRES].Sum", expression)
+        Assert.True(buttons)
         Assert.True(selection)
         Assert.Equal(1, extent)
         Assert.Equal(CheckState.Unchecked, wrap)
@@ -82,6 +84,9 @@ Public Class DialogTests
                                             Click("Cancel")(f)
                                         End Sub
         Run("Simple", Sub(d)
+                          d.LstLabelFields.ClearSelected()
+                          d.CmdAddField.PerformClick()
+                          d.CmdShowType.PerformClick()
                           d.LstLabelFields.SelectedItem = "ACRES"
                           d.CmdAddField.PerformClick()
                           d.LstLabelFields.SelectedItem = "USE"

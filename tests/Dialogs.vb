@@ -11,6 +11,7 @@ Public Module Dialogs
     Public ReadOnly Messages As New List(Of String)
 
     Public Sub Answer(ByVal ParamArray actions As Action(Of Form)())
+        Pending.Clear()
         For Each a As Action(Of Form) In actions
             Pending.Enqueue(a)
         Next

@@ -18,7 +18,7 @@ Public Class LabelerTests
     <Fact>
     Public Sub SimpleLegendGetsEveryStatisticAndLabel()
         Assert.Equal({"All parcels: SINGLE|31.50|ind"}, Label("Simple", "$$LABEL: [DESCRIPT].First.UCase.Left(6)|[ACRES].Sum.Format(0.00)|[USE].Last.LCase"))
-        Assert.Equal({"2.5/8/6/5.25/12/1.5/3.637/31.5"}, Label("Simple", "[ACRES].First/[ACRES].Last/[ACRES].Count/[ACRES].Average/[ACRES].Maximum/[ACRES].Minimum/[ACRES].StdDev.Round(3)/[ACRES].Sum"))
+        Assert.Equal({"2.5/8/6/5.25/12/1.5/3.637/31.5/13.229"}, Label("Simple", "[ACRES].First/[ACRES].Last/[ACRES].Count/[ACRES].Average/[ACRES].Maximum/[ACRES].Minimum/[ACRES].StdDev.Round(3)/[ACRES].Sum/[ACRES].Variance.Round(3)"))
     End Sub
 
     <Fact>
