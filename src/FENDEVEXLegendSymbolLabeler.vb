@@ -536,18 +536,17 @@ Failure:
                 ' The first item after a field is its statistic; later items are text modifiers.
                 pSummaryMethod = pList(1).Item(1)
                 Select Case pSummaryMethod
-                    ' First, Last and Count accept esriFieldType values 0 through 6. That range
-                    ' adds string (4) and date (5) to the numeric and OID types.
+                    ' First, Last and Count also accept string and date fields.
                     Case "First", "Last", "Count"
                         Select Case pFieldType
-                            Case 0, 1, 2, 3, 4, 6, 5
+                            Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeString, esriFieldType.esriFieldTypeOID, esriFieldType.esriFieldTypeDate
                             Case Else
                                 pMsg = "Field """ & pCurrentFieldName & """ field type does not support selected summary method!"
                                 GoTo Failure
                         End Select
                     Case "Average", "Maximum", "Minimum", "StdDev", "Sum", "Variance"
                         Select Case pFieldType
-                            Case 0, 1, 2, 3, 6  '0=esriFieldTypeSmallInteger, 1=esriFieldTypeInteger, 2=esriFieldTypeSingle, 3=esriFieldTypeDouble, 6=esriFieldTypeOID
+                            Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeOID
                             Case Else
                                 pMsg = "Field """ & pCurrentFieldName & """ field type does not support selected summary method!"
                                 GoTo Failure
@@ -2794,7 +2793,7 @@ Abort:
                 ' Only numeric and OID types feed the statistics. Other types get 0 for the
                 ' numeric statistics.
                 Select Case pFieldType
-                    Case 0, 1, 2, 3, 6
+                    Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeOID
                         pGenerateStats.AddValue(pFieldValue)
                 End Select
             Next j
@@ -2807,7 +2806,7 @@ Abort:
             pGenerateStats = pFieldStatistics.Item(pFieldSummary)
             pValueSummary = pValueStatistics.Item(pFieldSummary)
             Select Case pValueType
-                Case 0, 1, 2, 3, 6
+                Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeOID
                     pSum = pGenerateStats
                     pValueSummary.Add(pSum.Maximum, "Maximum")
                     pValueSummary.Add(pSum.Mean, "Average")
