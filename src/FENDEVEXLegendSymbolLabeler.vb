@@ -53,8 +53,8 @@ Imports Microsoft.VisualBasic.Compatibility
         Get
             ApplyDefinitionQuery = pApplyDefinitionQuery
         End Get
-        Set(ByVal pAppKey As Boolean)
-            pApplyDefinitionQuery = pAppKey
+        Set(ByVal pApply As Boolean)
+            pApplyDefinitionQuery = pApply
         End Set
     End Property
 
@@ -62,8 +62,8 @@ Imports Microsoft.VisualBasic.Compatibility
         Get
             ApplySelectionSet = pApplySelectionSet
         End Get
-        Set(ByVal pAppKey As Boolean)
-            pApplySelectionSet = pAppKey
+        Set(ByVal pApply As Boolean)
+            pApplySelectionSet = pApply
         End Set
     End Property
 
@@ -71,8 +71,8 @@ Imports Microsoft.VisualBasic.Compatibility
         Get
             UpdateAllOtherValues = pUpdateAllOtherValues
         End Get
-        Set(ByVal pUAOV As Boolean)
-            pUpdateAllOtherValues = pUAOV
+        Set(ByVal pUpdateAll As Boolean)
+            pUpdateAllOtherValues = pUpdateAll
         End Set
     End Property
     ''' <summary>
@@ -139,7 +139,7 @@ Imports Microsoft.VisualBasic.Compatibility
     End Function
 
     Public Function LabelExpression(ByRef pLayer As ILayer) As String
-        LabelExpression = GetLabelLabelExpression(pLayer)
+        LabelExpression = GetLayerLabelExpression(pLayer)
     End Function
 
     Public Sub RemoveLegendSymbolLabelProperties(ByRef pLayer As ILayer)
@@ -1499,7 +1499,7 @@ Failure:
         On Error GoTo Failure
         Dim pCur As ICursor
         Dim pPart As Collection
-        Dim pError As Boolean
+        Dim pStatisticRead As Boolean
         Dim pItems As Collection
         Dim pItem As Collection
         Dim pValues As Collection
@@ -1621,22 +1621,22 @@ Failure:
                 pOperator = pPart(1)
                 pFieldName = pPart(2)
                 If pOperator = "Field" Then
-                    pError = False
+                    pStatisticRead = False
                     pItems = pPart(3)
                     For Each pItem In pItems
                         ' The first item of a field reads the statistic. Every later item is
                         ' applied to the running value as a modifier, in order.
-                        If pError Then
+                        If pStatisticRead Then
                             pFieldModifier = pItem(1)
                             pParameter1 = pItem(2)
                             pParameter2 = pItem(3)
                             pFieldValue = ModifyValue(pFieldValue, pFieldModifier, pParameter1, pParameter2)
-                            pError = True
+                            pStatisticRead = True
                         Else
                             pValues = pStats.Item(pFieldName)
                             pFieldModifier = pItem(1)
                             pFieldValue = pValues.Item(pFieldModifier)
-                            pError = True
+                            pStatisticRead = True
                         End If
                     Next
                     pCopy = pCopy & pFieldValue
@@ -1774,7 +1774,7 @@ LeaveFunction:
     Private Function MakeUniqueRendererLabels(ByRef pLayer As ILayer) As Boolean
         On Error GoTo Failure
         Dim pValue
-        Dim pError As Boolean
+        Dim pStatisticRead As Boolean
         Dim pPart As Collection
         Dim pItem As Collection
         Dim pFieldItem As Collection
@@ -1804,12 +1804,12 @@ LeaveFunction:
         Dim pBMR As IBivariateRenderer
         Dim pRend As IFeatureRenderer
         Dim pString As String
-        Dim pClassValue As String
+        Dim pClassFieldName As String
         Dim pFieldValues As Collection
         Dim pLabelPart As String
         Dim pHold As String
         Dim pSet As ArrayList
-        Dim pAA
+        Dim pFieldIndex
         Dim sTempFilter As String
         Dim sLabelPart As String
         '
@@ -1878,9 +1878,9 @@ LeaveFunction:
                     sLabelPart = "NOT (" & sLabelPart & ")"
                     sTempFilter = sLabelPart
                 Else
-                    pClassValue = pUV.Field(0)
-                    pAA = pDisplayADOTable.FindField(pClassValue)
-                    pField = pDisplayADOTable.Fields.Field(CInt(pAA))
+                    pClassFieldName = pUV.Field(0)
+                    pFieldIndex = pDisplayADOTable.FindField(pClassFieldName)
+                    pField = pDisplayADOTable.Fields.Field(CInt(pFieldIndex))
                     If pField.Type = esriFieldType.esriFieldTypeString Then
                         ' Single quotes are doubled so a value containing a quote stays one SQL
                         ' string literal.
@@ -1985,20 +1985,20 @@ LeaveFunction:
                     pFieldName = pPart(2)
                     If pOperator = "Field" Then
                         pItems = New Collection
-                        pError = False
+                        pStatisticRead = False
                         pItem = pPart(3)
                         For Each pFieldItem In pItem
-                            If pError Then
+                            If pStatisticRead Then
                                 pFieldModifier = pFieldItem(1)
                                 pParameter1 = pFieldItem(2)
                                 pParameter2 = pFieldItem(3)
                                 pFieldValue = ModifyValue(pFieldValue, pFieldModifier, pParameter1, pParameter2)
-                                pError = True
+                                pStatisticRead = True
                             Else
                                 pItems = pStats.Item(pFieldName)
                                 pFieldModifier = pFieldItem(1)
                                 pFieldValue = pItems.Item(pFieldModifier)
-                                pError = True
+                                pStatisticRead = True
                             End If
                         Next
                         pLabelPart = pLabelPart & pFieldValue
@@ -2042,7 +2042,7 @@ Failure:
 
         On Error GoTo Failure
         Dim pValue
-        Dim pError As Boolean
+        Dim pStatisticRead As Boolean
         Dim pPart As Collection
         Dim pItem As Collection
         Dim pFieldItem As Collection
@@ -2210,20 +2210,20 @@ Failure:
                     pFieldName = pPart(2)
                     If pOperator = "Field" Then
                         pItems = New Collection
-                        pError = False
+                        pStatisticRead = False
                         pItem = pPart(3)
                         For Each pFieldItem In pItem
-                            If pError Then
+                            If pStatisticRead Then
                                 pFieldModifier = pFieldItem(1)
                                 pParameter1 = pFieldItem(2)
                                 pParameter2 = pFieldItem(3)
                                 pFieldValue = ModifyValue(pFieldValue, pFieldModifier, pParameter1, pParameter2)
-                                pError = True
+                                pStatisticRead = True
                             Else
                                 pItems = pStats.Item(pFieldName)
                                 pFieldModifier = pFieldItem(1)
                                 pFieldValue = pItems.Item(pFieldModifier)
-                                pError = True
+                                pStatisticRead = True
                             End If
                         Next
                         pLabelPart = pLabelPart & pFieldValue
@@ -2263,17 +2263,17 @@ Failure:
         Dim pBMR As IBivariateRenderer
         Dim pFC As IFeatureClass
         Dim pLayer2 As IFeatureLayer
-        Dim pGC As IGeoFeatureLayer
+        Dim pGeoFeatureLayer As IGeoFeatureLayer
         Dim pFLD As IFeatureLayerDefinition
         Dim pRend As IFeatureRenderer
         Dim pTable As ITable
 
-        pGC = pLayer
+        pGeoFeatureLayer = pLayer
         pLayer2 = pLayer
         pFLD = pLayer2
         pFC = pLayer2.FeatureClass
         pTable = pFC
-        pRend = pGC.Renderer
+        pRend = pGeoFeatureLayer.Renderer
         pBMR = pRend
         pRend = pBMR.MainRenderer
 
@@ -2449,17 +2449,17 @@ Abort:
 
 #End Region
 
-#Region "Generic Soubroutines and Functions"
+#Region "Generic Subroutines and Functions"
     ''' <summary>
     ''' Reads options saved in any property-set extension of the layer, with a later extension
     ''' overriding an earlier one. Resume Next leaves a field unchanged when its property is missing
     ''' or has the wrong type.
     ''' </summary>
-    Private Sub GetLayerSavedToolOptions(ByRef player As ILayer)
+    Private Sub GetLayerSavedToolOptions(ByRef pLayer As ILayer)
         Dim pPropSet As IPropertySet
         Dim pSaved As Boolean = False
         On Error Resume Next
-        Dim pLEs As ILayerExtensions = player
+        Dim pLEs As ILayerExtensions = pLayer
         Dim bWrap As Boolean = False
         Dim pUnk As stdole.IUnknown
         Dim lEx
@@ -2512,7 +2512,7 @@ Abort:
     ''' <summary>
     ''' Returns the expression from the first extension that has one, or "" when none does.
     ''' </summary>
-    Private Function GetLabelLabelExpression(ByRef pLayer As ILayer) As String
+    Private Function GetLayerLabelExpression(ByRef pLayer As ILayer) As String
         Dim pPropSet As IPropertySet
         Dim pLabelExpression As String = ""
         Dim pSaved As Boolean = False
@@ -2539,11 +2539,11 @@ Abort:
     ''' Returns True only when an extension has ConsiderExtent on and DoNotAutoRefresh off. Without
     ''' ConsiderExtent the result is False.
     ''' </summary>
-    Private Function CheckAutoRefreshStatus(ByRef player As ILayer) As Boolean
+    Private Function CheckAutoRefreshStatus(ByRef pLayer As ILayer) As Boolean
         Dim pPropSet As IPropertySet
-        Dim bDoNotAutoRefresh As Boolean = False
+        Dim bAutoRefresh As Boolean = False
         On Error Resume Next
-        Dim pLEs As ILayerExtensions = player
+        Dim pLEs As ILayerExtensions = pLayer
         Dim pUnk As stdole.IUnknown
         Dim lEx
         If Not pLEs Is Nothing Then
@@ -2558,27 +2558,27 @@ Abort:
                         bConsiderExtent = pPropSet.GetProperty("SelriNexLegendLabelConsiderExtent")
                         If bConsiderExtent Then
                             If ExistsInProperties(pPropSet, "SelriNexLegendLabelDoNotAutoRefresh", True) Then
-                                Dim bConsiderDoNotAutoRefresh As Boolean = True
-                                bConsiderDoNotAutoRefresh = pPropSet.GetProperty("SelriNexLegendLabelDoNotAutoRefresh")
-                                bDoNotAutoRefresh = Not bConsiderDoNotAutoRefresh
+                                Dim bDoNotAutoRefresh As Boolean = True
+                                bDoNotAutoRefresh = pPropSet.GetProperty("SelriNexLegendLabelDoNotAutoRefresh")
+                                bAutoRefresh = Not bDoNotAutoRefresh
                             End If
                         End If
                     End If
                 End If
             Next
         End If
-        Return bDoNotAutoRefresh
+        Return bAutoRefresh
     End Function
 
     ''' <summary>
     ''' Returns True when any extension stores an extent option above 1.
     ''' </summary>
-    Private Function CheckUseMapSeriesGeometryStatus(ByRef player As ILayer) As Boolean
+    Private Function CheckUseMapSeriesGeometryStatus(ByRef pLayer As ILayer) As Boolean
         Dim pPropSet As IPropertySet
         Dim bUsingMapSeries As Boolean = False
         Dim bReturn As Boolean = False
         On Error Resume Next
-        Dim pLEs As ILayerExtensions = player
+        Dim pLEs As ILayerExtensions = pLayer
         Dim pUnk As stdole.IUnknown
         Dim lEx
         If Not pLEs Is Nothing Then
@@ -2735,11 +2735,11 @@ Abort:
 
         Dim pFieldSummary As String
         Dim i
-        Dim pStatus As Boolean
+        Dim bFirstRow As Boolean
         Dim pRow As IRow
         Dim pValueSummary As Collection
         Dim j
-        Dim pSum As IStatisticsResults
+        Dim pStatisticsResults As IStatisticsResults
         Dim pValueType As String
 
         If pSet.Count <= 0 Then GoTo DoNotProcessAnyMore
@@ -2752,9 +2752,9 @@ Abort:
         Dim pFieldStatistics As New Collection
         Dim pValueStatistics As New Collection
 
-        pStatus = False
-        ' pStatus is True only on the first row, which sets First. Every row then replaces Last.
-        pStatus = True
+        bFirstRow = False
+        ' bFirstRow is True only on the first row, which sets First. Every row then replaces Last.
+        bFirstRow = True
         For i = 1 To pFieldSummaryList.Count
 
             pFieldSummary = pFieldSummaryList.Item(i)
@@ -2784,7 +2784,7 @@ Abort:
                 pFieldValue = pRow.Value(CInt(pSourceField))
                 pFieldType = pTable.Fields.Field(CInt(pSourceField)).Type
                 pFieldValue = pRow.Value(CInt(pSourceField))
-                If pStatus Then
+                If bFirstRow Then
                     pValueSummary.Add(pFieldValue, "First")
                     pValueSummary.Add(pFieldValue, "Last")
                 End If
@@ -2797,7 +2797,7 @@ Abort:
                         pGenerateStats.AddValue(pFieldValue)
                 End Select
             Next j
-            pStatus = False
+            bFirstRow = False
         Next i
         For j = 1 To pFieldSummaryList.Count
             pFieldSummary = pFieldSummaryList.Item(j)
@@ -2807,13 +2807,13 @@ Abort:
             pValueSummary = pValueStatistics.Item(pFieldSummary)
             Select Case pValueType
                 Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble, esriFieldType.esriFieldTypeOID
-                    pSum = pGenerateStats
-                    pValueSummary.Add(pSum.Maximum, "Maximum")
-                    pValueSummary.Add(pSum.Mean, "Average")
-                    pValueSummary.Add(pSum.Minimum, "Minimum")
-                    pValueSummary.Add(pSum.StandardDeviation, "StdDev")
-                    pValueSummary.Add(pSum.StandardDeviation ^ 2, "Variance")
-                    pValueSummary.Add(pSum.Sum, "Sum")
+                    pStatisticsResults = pGenerateStats
+                    pValueSummary.Add(pStatisticsResults.Maximum, "Maximum")
+                    pValueSummary.Add(pStatisticsResults.Mean, "Average")
+                    pValueSummary.Add(pStatisticsResults.Minimum, "Minimum")
+                    pValueSummary.Add(pStatisticsResults.StandardDeviation, "StdDev")
+                    pValueSummary.Add(pStatisticsResults.StandardDeviation ^ 2, "Variance")
+                    pValueSummary.Add(pStatisticsResults.Sum, "Sum")
                 Case Else
                     pValueSummary.Add(0, "Maximum")
                     pValueSummary.Add(0, "Average")

@@ -1486,7 +1486,7 @@ psError:
 
     End Sub
 
-    Private Sub chkShowIntroduction_CheckStateChanged1(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkShowIntroduction.CheckStateChanged
+    Private Sub chkShowIntroduction_CheckStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkShowIntroduction.CheckStateChanged
         If m_bInitializing Then Exit Sub
 
         On Error GoTo psError

@@ -19,12 +19,12 @@ Module General_Functions
         ' so the status bar may just not change.
         On Error Resume Next
         Dim pApp As IApplication
-        Dim oUID As Object
-        Dim pAppRef As System.Type
+        Dim appRefObject As Object
+        Dim appRefType As System.Type
 
-        pAppRef = System.Type.GetTypeFromProgID("esriFramework.AppRef")
-        oUID = System.Activator.CreateInstance(pAppRef)
-        pApp = oUID
+        appRefType = System.Type.GetTypeFromProgID("esriFramework.AppRef")
+        appRefObject = System.Activator.CreateInstance(appRefType)
+        pApp = appRefObject
 
         ' ClearStatusBar takes priority; sMessage is ignored when clearing or when AnimationOnly
         ' is True.
@@ -258,7 +258,7 @@ Module General_Functions
         Env2Polygon = pPoly
     End Function
     'Purpose: Find the map frame in which the specified layer resides
-    Public Function FindMapFrame(ByRef pMXDoc As IMxDocument, ByRef player As ILayer) As IMapFrame
+    Public Function FindMapFrame(ByRef pMXDoc As IMxDocument, ByRef pLayer As ILayer) As IMapFrame
         Dim pFoundMapFrame As IMapFrame
         Dim pElement As IElement
         Dim pElementProp As IElementProperties
@@ -297,7 +297,7 @@ Module General_Functions
                 Do While Not pTmpLayer Is Nothing
                     ' The match is by object identity, not by name, so a different layer object
                     ' with the same name does not count.
-                    If pTmpLayer Is player Then
+                    If pTmpLayer Is pLayer Then
                         pFoundMapFrame = pMapFrame
                         GoTo FoundFrame
                     End If
@@ -315,7 +315,7 @@ Module General_Functions
                         pEnumLayer.Reset()
                         pTmpLayer = pEnumLayer.Next
                         Do While Not pTmpLayer Is Nothing
-                            If pTmpLayer Is player Then
+                            If pTmpLayer Is pLayer Then
                                 pFoundMapFrame = pMapFrame
                                 GoTo FoundFrame
                             End If
@@ -335,7 +335,7 @@ Module General_Functions
                         pEnumLayer.Reset()
                         pTmpLayer = pEnumLayer.Next
                         Do While Not pTmpLayer Is Nothing
-                            If pTmpLayer Is player Then
+                            If pTmpLayer Is pLayer Then
                                 pFoundMapFrame = pMapFrame
                                 GoTo FoundFrame
                             End If

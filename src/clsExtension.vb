@@ -85,27 +85,27 @@ Partial Public Class clsExtension
     Private Sub OnNewDocument()
         ' Only the Pro tier, value 3, gets the command, and lower tiers leave the menu unchanged.
         If LicenseLevel(False) < FENDEVEXLicense.FENDEVEXPro Then Exit Sub
-        Dim m_application As IApplication
-        Dim m_MXDoc As IMxDocument
+        Dim pApplication As IApplication
+        Dim pMxDoc As IMxDocument
         ' AppRef returns the running ArcMap application, not a new one.
         Dim appRefType As Type = Type.GetTypeFromProgID("esriFramework.AppRef")
         Dim appRefObject As Object = Activator.CreateInstance(appRefType)
-        m_application = CType(appRefObject, IApplication)
-        m_MXDoc = m_application.Document
+        pApplication = CType(appRefObject, IApplication)
+        pMxDoc = pApplication.Document
         Dim thisUID As IUID = New UID
         thisUID.Value = "esriArcMapUI.FeatureLayerContextMenu"
         ' Nothing is added when the feature layer context menu isn't found.
-        Dim m_FeatLayerToolbar As ICommandBar = _
-          m_application.Document.CommandBars.Find(thisUID, False, False)
+        Dim pFeatLayerContextMenu As ICommandBar = _
+          pApplication.Document.CommandBars.Find(thisUID, False, False)
 
-        If Not m_FeatLayerToolbar Is Nothing Then
+        If Not pFeatLayerContextMenu Is Nothing Then
             Dim command As ICommandItem
             ' Type.Missing lets Add place the command at its default position.
             Dim pos As Object = Type.Missing
             thisUID = New UID
             ' This ProgID must match the registered LegendLabeler command.
             thisUID.Value = "DrasaRa.LegendLabeler"
-            m_FeatLayerToolbar.Add(thisUID, pos)
+            pFeatLayerContextMenu.Add(thisUID, pos)
         End If
         thisUID = Nothing
     End Sub
@@ -114,23 +114,23 @@ Partial Public Class clsExtension
     Private Sub OnOpenDocument()
         ' Same Pro-only check as for a new document.
         If LicenseLevel(False) < FENDEVEXLicense.FENDEVEXPro Then Exit Sub
-        Dim m_application As IApplication
-        Dim m_MXDoc As IMxDocument
+        Dim pApplication As IApplication
+        Dim pMxDoc As IMxDocument
         Dim appRefType As Type = Type.GetTypeFromProgID("esriFramework.AppRef")
         Dim appRefObject As Object = Activator.CreateInstance(appRefType)
-        m_application = CType(appRefObject, IApplication)
-        m_MXDoc = m_application.Document
+        pApplication = CType(appRefObject, IApplication)
+        pMxDoc = pApplication.Document
         Dim thisUID As IUID = New UID
         thisUID.Value = "esriArcMapUI.FeatureLayerContextMenu"
-        Dim m_FeatLayerToolbar As ICommandBar = _
-          m_application.Document.CommandBars.Find(thisUID, False, False)
+        Dim pFeatLayerContextMenu As ICommandBar = _
+          pApplication.Document.CommandBars.Find(thisUID, False, False)
 
-        If Not m_FeatLayerToolbar Is Nothing Then
+        If Not pFeatLayerContextMenu Is Nothing Then
             Dim command As ICommandItem
             Dim pos As Object = Type.Missing
             thisUID = New UID
             thisUID.Value = "DrasaRa.LegendLabeler"
-            m_FeatLayerToolbar.Add(thisUID, pos)
+            pFeatLayerContextMenu.Add(thisUID, pos)
         End If
         thisUID = Nothing
     End Sub
