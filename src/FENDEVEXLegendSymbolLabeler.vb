@@ -2752,7 +2752,6 @@ Abort:
         Dim pFieldStatistics As New Collection
         Dim pValueStatistics As New Collection
 
-        bFirstRow = False
         ' bFirstRow is True only on the first row, which sets First. Every row then replaces Last.
         bFirstRow = True
         For i = 1 To pFieldSummaryList.Count
@@ -2783,7 +2782,6 @@ Abort:
                 '
                 pFieldValue = pRow.Value(CInt(pSourceField))
                 pFieldType = pTable.Fields.Field(CInt(pSourceField)).Type
-                pFieldValue = pRow.Value(CInt(pSourceField))
                 If bFirstRow Then
                     pValueSummary.Add(pFieldValue, "First")
                     pValueSummary.Add(pFieldValue, "Last")

@@ -377,14 +377,11 @@ FoundFrame:
         Dim pTransform2D As ITransform2D
         Dim pArea As IArea
         Dim pCentroid As IPoint
-        Dim ReturnPolygon As IPolygon
         Dim pMap As IMap
         Dim pActiveView As IActiveView
         Dim MapExtent As IEnvelope
         Dim pStartPoint As IPoint
         Dim pEndPoint As IPoint
-
-        ReturnPolygon = Nothing
 
         'Start transforming
         pTransform2D = pPolygon
@@ -440,8 +437,7 @@ FoundFrame:
             .Rotate(pStartPoint, -dAngleToRotate)
         End With
 
-        ReturnPolygon = pTransform2D
-        TransformRotatedPageUnitsToMapUnits = ReturnPolygon
+        TransformRotatedPageUnitsToMapUnits = pTransform2D
 
     End Function
     'Purpose: Convert 1 page unit into map units
